@@ -282,7 +282,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
                             ' A type '1' link row holds the B2061 line, the new TransID, an empty
                             ' table name, the object tag and BsEntry 0.
-                            ls_Values = "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2050,0"
+                            ls_Values = ls_Values + vbCrLf + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2050,0"
                             Me.MyBusinessObject.Message("T1270010", "正在创建日记账分录（制造费用结转）,请稍后...")
                         End If
                     End If
@@ -319,7 +319,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                         li_LineNum = 1
                         DAGLine.SetRecordsCount(0)
                         For i = 0 To ioDtTemp.Rows.Count - 1
-                            Integer.TryParse(ioDtTemp.GetValue("LineId", i), li_lineid)
+                            Integer.TryParse(ioDtTemp.GetValue("LineId", i), li_DetailLineId)
                             ls_Account = ioDtTemp.GetValue("U_AcctCode", i)
                             ls_ShortName = ioDtTemp.GetValue("U_CardCode", i)
                             ls_LineMemo = ioDtTemp.GetValue("U_Memo", i)
@@ -364,7 +364,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
 
                             DAGLine.SetValue("U_B7_TransTypeEx", "C2040", li_JsId)
                             DAGLine.SetValue("U_B7_TransId", Convert.ToString(liDocEntry), li_JsId)
-                            DAGLine.SetValue("U_B7_TransRId", Convert.ToString(li_lineid), li_JsId)
+                            DAGLine.SetValue("U_B7_TransRId", Convert.ToString(li_DetailLineId), li_JsId)
                             If String.IsNullOrEmpty(ls_BPLID) = False Then
                                 DAGLine.SetValue("BPLId", ls_BPLID, li_JsId)
                             End If
