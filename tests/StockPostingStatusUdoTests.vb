@@ -21,6 +21,7 @@ Public Class StockPostingStatusUdoTests
     <InlineData("", "2", "9", "1", -10, "W191001 没有查询到库存分录过账！", "2", "Y")>
     <InlineData("DELETE FROM [@B2061]", "4", "1", "1", -10, "W191001 没有查询到库存分录过账(明细表1)！", "4", "Y")>
     <InlineData("", "5", "0", "1", 0, Nothing, "0", "N")>
+    <InlineData("", "3", "1", "0", 0, Nothing, "0", "N")>
     <InlineData("", "1", "1", "1", 0, Nothing, "0", "Y")>
     Public Sub PostingIsLeftUnchanged(fault As String, upType As String, toEntry As String, toEntry1 As String,
                                       expected As Integer, expectedError As String, upTypeAfter As String, confirm As String)

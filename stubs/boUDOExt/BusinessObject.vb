@@ -54,7 +54,7 @@ Public Class BusinessObject
         Return 0
     End Function
 
-    ''' <summary>Loads the record by its DocEntry (TransId for a journal entry): 0, or -1 when none.</summary>
+    ''' <summary>Loads the record by its DocEntry (TransId for a journal entry): 0, or -1 when none; mode is taken and not used.</summary>
     Public Function GetByKey(key As String, Optional mode As Integer = 1) As Integer
         Return Load(KeyField, key)
     End Function
