@@ -48,9 +48,9 @@ Public Class JournalEntryBatchTests
         Assert.Equal("1,1,1,1,1,,C2050,0|1,1,1,3,2,,C2040,0|1,1,1,4,3,,B2050,0|1,1,1,2,4,,C2050,0|1,1,1,5,5,,B2051,0|" &
                      "1,1,2,1,6,OINV,13,11|1,1,2,2,7,OIGN,59,12",
                      Text(company.Query("SELECT * FROM TempJeSts ORDER BY U_TransId")))
-        Assert.Equal("0,1", company.Query("SELECT (SELECT count(*) FROM OBJ28) + (SELECT count(*) FROM OBJ28_12) + " &
+        Assert.Equal("0,1", Text(company.Query("SELECT (SELECT count(*) FROM OBJ28) + (SELECT count(*) FROM OBJ28_12) + " &
                                           "(SELECT count(*) FROM OBJ28_13) + (SELECT count(*) FROM OBJ29 WHERE BatchNum = 7), " &
-                                          "(SELECT count(*) FROM OBJ29 WHERE BatchNum = 8)").Rows(0).Aggregate(Function(a, b) a & "," & b))
+                                          "(SELECT count(*) FROM OBJ29 WHERE BatchNum = 8)")))
         Assert.Equal("0", record.GetValue("U_UpType"))
         Assert.Equal("0", company.Query("SELECT U_UpType FROM [@C2060] WHERE Code = 'C2'").GetValue(0, 0))
     End Sub

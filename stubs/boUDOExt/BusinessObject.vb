@@ -39,13 +39,14 @@ Public Class BusinessObject
     ''' <summary>The host's side: loads the record whose field has the value, with its child rows.</summary>
     Public Function Load(field As String, value As Object) As Integer
         dags.Clear()
-        Dim ret = GetDAG(et_ArrayOffset.eao_ArrayBase1).Load("[" & field & "] = $p0 LIMIT 1", value)
+        Dim header = GetDAG(et_ArrayOffset.eao_ArrayBase1)
+        Dim ret = header.Load("[" & field & "] = $p0 LIMIT 1", value)
         If ret <> 0 Then
-            GetDAG(et_ArrayOffset.eao_ArrayBase1).SetRecordsCount(1)
+            header.SetRecordsCount(1)
             Return ret
         End If
         Dim key As Object = Nothing
-        GetDAG(et_ArrayOffset.eao_ArrayBase1).Rows(0).TryGetValue(KeyField, key)
+        header.Rows(0).TryGetValue(KeyField, key)
         Dim offset = 12
         While company.TableExists(Company.TableName(Code, offset))
             GetDAG(offset).Load("[" & KeyField & "] = $p0 ORDER BY LineId", key)

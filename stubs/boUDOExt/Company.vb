@@ -105,7 +105,7 @@ Public Class Company
                 skip = exists <> m.Groups(3).Success
             ElseIf StartsWith(statement, "declare") Then
                 variables(Regex.Match(statement, "@\w+").Value) = DBNull.Value
-            ElseIf StartsWith(statement, "exec") OrElse StartsWith(statement, "execute") Then
+            ElseIf StartsWith(statement, "exec(ute)?") Then
                 Exec(statement, variables)
             ElseIf StartsWith(statement, "bulk") Then
                 BulkInsert(statement)

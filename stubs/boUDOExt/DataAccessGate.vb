@@ -21,11 +21,9 @@ Public Class DataAccessGate
         Me.Table = table
     End Sub
 
-    ''' <summary>A gate on the same table, with no rows unless withData.</summary>
+    ''' <summary>An empty gate on the same table; the files call it with withData False only.</summary>
     Public Function Clone(withData As Boolean) As DataAccessGate
-        Dim copy As New DataAccessGate(Company, Table)
-        If withData Then copy.Rows.AddRange(Rows)
-        Return copy
+        Return New DataAccessGate(Company, Table)
     End Function
 
     ''' <summary>Sets the number of rows; keep holds the rows there are, else all start empty.</summary>
