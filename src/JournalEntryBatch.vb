@@ -65,9 +65,8 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
 
     ''' <summary>
     ''' Steps run in a fixed order. The folder and file are checked first, then entries are posted
-    ''' per cost group, then settlement entries are posted. After that the link rows are written,
-    ''' the previous batch is deleted and B2_UpdateARAP runs. Finally loads the link rows and calls
-    ''' B2_UpdateTempJeSts.
+    ''' per cost group, then settlement entries are posted. After that the previous batch is deleted
+    ''' and B2_UpdateARAP runs. Finally writes and loads the link rows and calls B2_UpdateTempJeSts.
     ''' </summary>
     Private Sub CreateJe(ByRef BubbleEvent As Boolean, ByVal liDocEntry As Integer)
         Dim li_DocEntry As Integer
@@ -99,7 +98,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
         Dim ls_FileName As String
         ' The file name is the folder plus a fourteen-digit timestamp and '.txt'. Runs that
         ' produce the same name share one file, and the later write appends to it.
-        ls_FileName = ls_Path + "\" + Now.ToString("yyyyMMddhhmmss") + ".txt"
+        ls_FileName = ls_Path + "\" + Now.ToString("yyyyMMddHHmmss") + ".txt"
         ' The file must exist before the xp_fileexist check, and Finally bulk-loads it on every
         ' path from here on.
         If File.Exists(ls_FileName) = False Then
@@ -282,7 +281,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
                             ' A type '1' link row holds the B2061 line, the new TransID, an empty
                             ' table name, the object tag and BsEntry 0.
-                            ls_Values = ls_Values + vbCrLf + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2050,0"
+                            ls_Values = ls_Values + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2050,0" + vbCrLf
                             Me.MyBusinessObject.Message("T1270010", "正在创建日记账分录（制造费用结转）,请稍后...")
                         End If
                     End If
@@ -381,7 +380,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             End If
                             Dim li_TransID As Integer
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
-                            ls_Values = ls_Values + vbCrLf + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2040,0"
+                            ls_Values = ls_Values + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,C2040,0" + vbCrLf
                             Me.MyBusinessObject.Message("T1270010", "正在创建日记账分录（不可结转）,请稍后...")
                         End If
                     End If
@@ -468,16 +467,14 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
-                                ' This Exit Sub runs the Finally block before ls_Values is written
-                                ' near the end of Try. The bulk load therefore reads the file as
-                                ' it stood before this run (empty when just created) and passes
-                                ' status '2'.
+                                ' This Exit Sub runs the Finally block, which writes the link rows
+                                ' of the entries posted so far and passes status '2'.
                                 BubbleEvent = False
                                 Exit Sub
                             Else
                                 Dim li_TransID As Integer
                                 Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
-                                ls_Values = ls_Values + vbCrLf + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,B2050,0"
+                                ls_Values = ls_Values + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,B2050,0" + vbCrLf
                                 Me.MyBusinessObject.Message("T1270010", "正在创建日记账分录（零库存金额调整）,请稍后...")
                             End If
                         End If
@@ -564,14 +561,14 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
-                                ' Same outcome as the B2050 pass: Finally runs with nothing from
-                                ' this run in the file, and status is '2'.
+                                ' Same outcome as the B2050 pass: Finally writes the link rows
+                                ' posted so far, and status is '2'.
                                 BubbleEvent = False
                                 Exit Sub
                             Else
                                 Dim li_TransID As Integer
                                 Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
-                                ls_Values = ls_Values + vbCrLf + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,B2051,0"
+                                ls_Values = ls_Values + "1" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + ",,B2051,0" + vbCrLf
                                 Me.MyBusinessObject.Message("T1270010", "正在创建日记账分录（仓库科目库存调整）,请稍后...")
                             End If
                         End If
@@ -744,7 +741,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             If String.IsNullOrEmpty(ls_Type) = False Then
                                 ' A type '2' link row holds the B2065 line, the new TransID, the
                                 ' source table, the object type and the source DocEntry.
-                                ls_Values = ls_Values + vbCrLf + "2" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + "," + ls_Type + "," + ls_TrsType + "," + Convert.ToString(li_DocEntry)
+                                ls_Values = ls_Values + "2" + "," + Convert.ToString(li_lineid) + "," + Convert.ToString(li_TransID) + "," + ls_Type + "," + ls_TrsType + "," + Convert.ToString(li_DocEntry) + vbCrLf
                             End If
                             ' A message is shown for the 1st, 11th, 21st and later entries, and
                             ' li_Count1 counts those messages. For example, 25 entries show
@@ -759,14 +756,6 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                 Next
             End If
 
-            Dim ioWriter1 As System.IO.StreamWriter
-            ' This appends using the system ANSI code page and closes the file before SQL Server
-            ' reads it.
-            ioWriter1 = New System.IO.StreamWriter(ls_FileName, True, System.Text.Encoding.Default)
-            ioWriter1.Write(ls_Values)
-            ioWriter1.Close()
-            ioWriter1 = Nothing
-            GC.Collect()
             ' The previous batch in U_BatchNum is deleted only after all new entries are added. A
             ' run that stops earlier leaves the previous batch in place.
             If BubbleEvent = True Then
@@ -808,24 +797,34 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                 End If
             End If
             Me.MyBusinessObject.Message("T1270010", "创建日记账分录成功！")
+        Catch
+            BubbleEvent = False
+            Throw
         Finally
             ' This block runs after an exception or Exit Sub inside Try as well, so the link rows
             ' are bulk-loaded on every path past the folder checks. Creating #TempJe, loading it
             ' and calling B2_UpdateTempJeSts are sent as one batch. A local temporary table is
             ' visible to a procedure called in the same session, and splitting them across queries
             ' would tie the table's lifetime to whether those queries share a session.
+            Dim ioWriter1 As System.IO.StreamWriter
+            ' This appends using the system ANSI code page and closes the file before SQL Server
+            ' reads it.
+            ioWriter1 = New System.IO.StreamWriter(ls_FileName, True, System.Text.Encoding.Default)
+            ioWriter1.Write(ls_Values)
+            ioWriter1.Close()
+            ioWriter1 = Nothing
+            GC.Collect()
             Dim ls_BulkSql As String
             ' The file holds rows of six comma-separated fields in #TempJe column order: U_Type,
-            ' U_LineId, U_TransId, U_TableName, U_TransType and U_BsEntry. Rows are joined by
+            ' U_LineId, U_TransId, U_TableName, U_TransType and U_BsEntry. Each row ends with
             ' vbCrLf. SQL Server treats the row terminator '\n' as carriage return plus line feed
             ' on bulk import, which matches those rows. No field may contain a comma.
             ls_BulkSql = ls_TempTabel & vbCrLf &
                     "bulk insert #TempJe " & vbCrLf &
                     "from '" + Replace(ls_FileName, "'", "''") + "' with (fieldterminator=',', rowterminator='\n')"
             Dim ls_Status, ls_Sql2 As String
-            ' The status follows BubbleEvent alone. It is '2' only when an Exit Sub path, DeleteJV
-            ' or a B2_UpdateARAP error cleared BubbleEvent. A thrown exception that leaves
-            ' BubbleEvent untouched still passes '1'.
+            ' The status follows BubbleEvent alone. It is '2' when an Exit Sub path, DeleteJV, a
+            ' B2_UpdateARAP error or a thrown exception (the Catch above) cleared BubbleEvent.
             If BubbleEvent Then
                 ls_Status = "1"
             Else

@@ -58,14 +58,14 @@ Public Class JournalEntryBatchTests
     <Theory>
     <InlineData("", "", "1", "批量更新路径不能为空，请在基础设置中设置！", "", 0)>
     <InlineData("", "missing", "1", "上传文件夹不存在或者没有权限（本机）！", "", 0)>
-    <InlineData("UPDATE [@B2062] SET U_Debit = 31 WHERE LineId = 5", "upload", "1", "Je添加错误（不可结转）！", "1", 1)>
-    <InlineData("UPDATE [@B2062] SET U_Debit = 21 WHERE LineId = 7", "upload", "1", Nothing, "2", 2)>
-    <InlineData("", "upload", "9", "W191001 No B2060 document has DocEntry 9", "2", 0)>
-    Public Sub ErrorStopsTheRunWhereItArises(fault As String, upFile As String, upEntry As String, expectedError As String, status As String, entries As Integer)
+    <InlineData("UPDATE [@B2062] SET U_Debit = 31 WHERE LineId = 5", "upload", "1", "Je添加错误（不可结转）！", "2,1", 1)>
+    <InlineData("UPDATE [@B2062] SET U_Debit = 21 WHERE LineId = 7", "upload", "1", Nothing, "2,1|2,2", 2)>
+    <InlineData("", "upload", "9", "W191001 No B2060 document has DocEntry 9", "2,", 0)>
+    Public Sub ErrorStopsTheRunWhereItArises(fault As String, upFile As String, upEntry As String, expectedError As String, statusAndTransIds As String, entries As Integer)
         If fault <> "" Then company.RunScript(fault)
         Assert.NotEqual(0, UpdateSettings(upFile, "1", upEntry))
         If expectedError Is Nothing Then Assert.Empty(record.Errors) Else Assert.Contains(expectedError, record.Errors)
-        Assert.Equal(status, If(Tables().Contains("TempJeSts"), Text(company.Query("SELECT Status FROM TempJeSts")), ""))
+        Assert.Equal(statusAndTransIds, If(Tables().Contains("TempJeSts"), Text(company.Query("SELECT Status, U_TransId FROM TempJeSts")), ""))
         Assert.Equal(entries, If(Tables().Contains("OBJ30"), CInt(company.Query("SELECT count(*) FROM OBJ30").GetValue(0, 0)), 0))
     End Sub
 

@@ -226,18 +226,33 @@ Public Class Company
         Throw New NotSupportedException("No procedure " & name)
     End Function
 
-    ''' <summary>Loads a file's rows; blank rows carry nothing and an empty field is NULL.</summary>
+    ''' <summary>
+    ''' Loads a file's rows as SQL Server reads them: each field up to the field terminator, the last
+    ''' one up to the row terminator or the file's end. An empty field is NULL.
+    ''' </summary>
     Private Sub BulkInsert(statement As String)
         Dim m = Regex.Match(statement, "^bulk\s+insert\s+(#?)(\S+)\s+from\s+'((?:[^']|'')*)'\s+with\s*\((.*)\)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If Not m.Success Then Throw New NotSupportedException(statement)
         Dim table = If(m.Groups(1).Value = "#", "temp.[#" & m.Groups(2).Value & "]", m.Groups(2).Value)
         Dim fieldEnd = Terminator(m.Groups(4).Value, "fieldterminator", vbTab)
         Dim rowEnd = Terminator(m.Groups(4).Value, "rowterminator", vbCrLf)
-        For Each line In File.ReadAllText(m.Groups(3).Value.Replace("''", "'")).Split(rowEnd)
-            If line.Trim() = "" Then Continue For
-            Dim values = line.Split(fieldEnd).Select(Function(v) If(v = "", Nothing, CObj(v))).ToArray()
+        Dim count As Integer
+        Using reader = Command("SELECT * FROM " & table & " LIMIT 0").ExecuteReader()
+            count = reader.FieldCount
+        End Using
+        Dim content = File.ReadAllText(m.Groups(3).Value.Replace("''", "'"))
+        Dim position = 0
+        While position < content.Length
+            Dim values(count - 1) As Object
+            For i = 0 To count - 1
+                Dim ending = If(i = count - 1, rowEnd, fieldEnd)
+                Dim found = content.IndexOf(ending, position, StringComparison.Ordinal)
+                If found < 0 Then found = content.Length
+                values(i) = If(found = position, Nothing, content.Substring(position, found - position))
+                position = Math.Min(found + ending.Length, content.Length)
+            Next
             Command("INSERT INTO " & table & " VALUES (" & String.Join(",", values.Select(Function(v, i) "$p" & i)) & ")", values).ExecuteNonQuery()
-        Next
+        End While
     End Sub
 
     ''' <summary>A terminator of the bulk insert's options; '\n' ends a row with CR LF, as on SQL Server.</summary>
