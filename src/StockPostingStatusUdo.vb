@@ -21,20 +21,20 @@ Public NotInheritable Class StockPostingStatusUdo
         If BeforeAction = True Then
         Else
             Dim upType As String = MyBusinessObject.GetValue("U_UpType")
-            Dim tmp1 As Integer
-            ' A missing or non-numeric value leaves tmp1 at 0.
-            Int32.TryParse(MyBusinessObject.GetValue("U_ToEntry"), tmp1)
-            Dim tmp2 As Integer
-            Int32.TryParse(MyBusinessObject.GetValue("U_ToEntry1"), tmp2)
+            Dim toEntry As Integer
+            ' A missing or non-numeric value leaves toEntry at 0.
+            Int32.TryParse(MyBusinessObject.GetValue("U_ToEntry"), toEntry)
+            Dim toEntry1 As Integer
+            Int32.TryParse(MyBusinessObject.GetValue("U_ToEntry1"), toEntry1)
             If upType = "2" Or upType = "3" Or upType = "4" Or upType = "5" Then
                 ' Both keys must be positive; otherwise U_Confirm is set to "N" and no posting is
                 ' touched.
-                If tmp1 > 0 And tmp2 > 0 Then
+                If toEntry > 0 And toEntry1 > 0 Then
                     Dim ret As Integer
-                    Dim dag As DataAccessGate
-                    Dim boTmp As BusinessObject = MyBusinessObject.CreateBusinessObject("C2050")
+                    Dim dagPosting As DataAccessGate
+                    Dim boPosting As BusinessObject = MyBusinessObject.CreateBusinessObject("C2050")
                     Try
-                        ret = boTmp.GetByKey(CStr(tmp1), 1)
+                        ret = boPosting.GetByKey(CStr(toEntry), 1)
                         ' Return codes 0 and -1025 both count as loaded; any other code fails the
                         ' update.
                         If ret = 0 Or ret = -1025 Then
@@ -42,30 +42,30 @@ Public NotInheritable Class StockPostingStatusUdo
                             If Not String.IsNullOrEmpty(strState) Then
                                 strState = strState.Trim()
                             End If
-                            dag = boTmp.GetDAG(1)
-                            Dim dagTmp = boTmp.GetDAG("B2060", 1)
-                            Dim dagTmp1 = boTmp.GetDAG("B2060", 12)
-                            Dim dagTmp2 = boTmp.GetDAG("B2060", 13)
+                            dagPosting = boPosting.GetDAG(et_ArrayOffset.eao_ArrayBase1)
+                            Dim dagDoc = boPosting.GetDAG("B2060", et_ArrayOffset.eao_ArrayBase1)
+                            Dim dagDocDetail1 = boPosting.GetDAG("B2060", et_ArrayOffset.eao_ArrayBase12)
+                            Dim dagDocDetail2 = boPosting.GetDAG("B2060", et_ArrayOffset.eao_ArrayBase13)
                             ' The detail queries are keyed by U_ToEntry1, not U_ToEntry; any
                             ' nonzero result stops before anything is written.
-                            dagTmp.AddStaticCondition("DocEntry", 1, Convert.ToString(tmp2))
-                            ret = dagTmp.DoQuery()
+                            dagDoc.AddStaticCondition("DocEntry", et_QRYOpType.qot_EQUAL, Convert.ToString(toEntry1))
+                            ret = dagDoc.DoQuery()
                             If ret <> 0 Then
                                 ErrorID = -10
                                 BubbleEvent = False
                                 MyBusinessObject.SetError("W191001", "没有查询到库存分录过账！")
                                 Return
                             End If
-                            dagTmp1.AddStaticCondition("DocEntry", 1, Convert.ToString(tmp2))
-                            ret = dagTmp1.DoQuery()
+                            dagDocDetail1.AddStaticCondition("DocEntry", et_QRYOpType.qot_EQUAL, Convert.ToString(toEntry1))
+                            ret = dagDocDetail1.DoQuery()
                             If ret <> 0 Then
                                 ErrorID = -10
                                 BubbleEvent = False
                                 MyBusinessObject.SetError("W191001", "没有查询到库存分录过账(明细表1)！")
                                 Return
                             End If
-                            dagTmp2.AddStaticCondition("DocEntry", 1, Convert.ToString(tmp2))
-                            ret = dagTmp2.DoQuery()
+                            dagDocDetail2.AddStaticCondition("DocEntry", et_QRYOpType.qot_EQUAL, Convert.ToString(toEntry1))
+                            ret = dagDocDetail2.DoQuery()
                             If ret <> 0 Then
                                 ErrorID = -10
                                 BubbleEvent = False
@@ -74,10 +74,10 @@ Public NotInheritable Class StockPostingStatusUdo
                             End If
 
                             '更新数据
-                            dag.SetValue("Status", strState)
-                            dag.SetValue("U_UpType", upType)
+                            dagPosting.SetValue("Status", strState)
+                            dagPosting.SetValue("U_UpType", upType)
                             ' On failure only ErrorID and BubbleEvent are set, without a message.
-                            ret = boTmp.Update(True)
+                            ret = boPosting.Update(True)
                             If ret <> 0 Then
                                 ErrorID = -10
                                 BubbleEvent = False
@@ -96,7 +96,7 @@ Public NotInheritable Class StockPostingStatusUdo
                         Return
                     Finally
                         ' Runs on every exit, including the early Returns.
-                        boTmp.ReleaseObject()
+                        boPosting.ReleaseObject()
                     End Try
                 Else
                     MyBusinessObject.SetValue("U_Confirm", "N")
