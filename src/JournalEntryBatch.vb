@@ -4,7 +4,6 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
 	Inherits boUDOExt.UDOExt
     Private ioDtTemp As boUDOExt.DataTable
     Private ioDtTempLine As boUDOExt.DataTable
-    Private iiDocEntry As Integer
     Public Sub New()
         MyBase.New()
     End Sub
@@ -86,14 +85,12 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
         ' These checks run before Try, so a failure here posts nothing and skips the bulk load and
         ' status update in Finally.
         If String.IsNullOrEmpty(ls_Path) = True Then
-            Dim myArgumentExc As New ArgumentException("批量更新路径不能为空，请在基础设置中设置！")
-            Throw myArgumentExc
+            Throw New ArgumentException("批量更新路径不能为空，请在基础设置中设置！")
         End If
         ' This checks the folder from this process. The xp_fileexist query below repeats the check
         ' from the database server, which reads the file during the bulk insert.
         If System.IO.Directory.Exists(ls_Path) = False Then
-            Dim myArgumentExc As New ArgumentException("上传文件夹不存在或者没有权限（本机）！")
-            Throw myArgumentExc
+            Throw New ArgumentException("上传文件夹不存在或者没有权限（本机）！")
         End If
         Dim ls_FileName As String
         ' The file name is the folder plus a fourteen-digit timestamp and '.txt'. Runs that
@@ -117,12 +114,11 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
         ' xp_fileexist sets @result to 1 only when the server sees the file. Any other value,
         ' including one that fails to parse, stops here.
         If li_Exists <> 1 Then
-            Dim myArgumentExc As New ArgumentException("上传文件夹不存在或者没有权限(数据库)！")
-            Throw myArgumentExc
+            Throw New ArgumentException("上传文件夹不存在或者没有权限(数据库)！")
         End If
         ' Column order here must match the field order of the rows built in ls_Values.
-        Dim ls_TempTabel, ls_Values As String
-        ls_TempTabel = "if object_id('tempdb..#TempJe')" & vbCrLf &
+        Dim ls_TempTable, ls_Values As String
+        ls_TempTable = "if object_id('tempdb..#TempJe')" & vbCrLf &
         "is not null drop table #TempJe" & vbCrLf &
         "Create Table #TempJe(" & vbCrLf &
         "U_Type Nvarchar(10)" & vbCrLf &
@@ -133,8 +129,6 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
         ",U_BsEntry int)"
         ls_Values = ""
         Try
-            Dim loSl As New SortedList
-            Dim loAy As New ArrayList
             Dim Ret As Integer
             Dim ls_DocDate As String
             Dim ls_Account, ls_ShortName, ls_BPLID, ls_LineMemo, ls_Ref1, ls_Ref2, ls_Ref3, ls_Ocr1, ls_Ocr2, ls_Ocr3, ls_Ocr4, ls_Ocr5 As String
@@ -142,13 +136,10 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
             Dim loJv As boUDOExt.BusinessObject
             Dim DAG As boUDOExt.DataAccessGate
             Dim DAGLine As boUDOExt.DataAccessGate
-            Dim loSl1 As New SortedList
             Dim li_DetailLineId As Integer
             Dim ls_sql1 As String
             Dim i, li_JsId As Integer
             Dim li_LineNum As Integer = 1
-            Dim DAGG As boUDOExt.DataAccessGate
-            DAGG = Me.MyBusinessObject.GetDAG("B2060", boUDOExt.et_ArrayOffset.eao_ArrayBase12).Clone(False)
             loJv = Me.MyBusinessObject.CreateBusinessObject("30")
             DAG = loJv.GetDAG(boUDOExt.et_ArrayOffset.eao_ArrayBase1)
             DAGLine = loJv.GetDAG(boUDOExt.et_ArrayOffset.eao_ArrayBase12)
@@ -157,24 +148,24 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
             ioDtTemp.ExecuteQuery(ls_sql1)
             Dim li_lineid As Integer
             Dim dt_DocDate As Date
-            Dim loSl3 As New ArrayList
+            Dim loCostGrps As New ArrayList
             Dim ls_CostGrp As String
             ' Null or empty cost groups are dropped, so B2062 rows without a cost group never
             ' reach the four passes.
             For lj = 0 To ioDtTemp.Rows.Count - 1
                 If String.IsNullOrEmpty(ioDtTemp.GetValue(0, lj)) = False Then
-                    loSl3.Add(ioDtTemp.GetValue(0, lj))
+                    loCostGrps.Add(ioDtTemp.GetValue(0, lj))
                 End If
             Next
             Dim li_Count, li_Count1, li_TCurrent As Integer
             ' With no cost group at all, the four passes are skipped but the settlement pass still
             ' runs.
-            If loSl3.Count > 0 Then
+            If loCostGrps.Count > 0 Then
                 ' For each cost group, four passes post at most one entry each, in this order:
                 ' U_Object 'W_MCTTL' tagged C2050, then 'C2040', 'B2050' and 'B2051'. Each pass
                 ' joins B2062 rows to the B2061 line with U_LineType '2' and the same DocEntry,
                 ' U_Code and cost group. A pass with no rows posts nothing.
-                For Each ls_CostGrp In loSl3
+                For Each ls_CostGrp In loCostGrps
                     ' ShortName takes U_CardCode only when U_LocManT is 'Y'; otherwise it repeats
                     ' the account code.
                     ls_sql1 = "Select t10.LineId,t10.U_AcctCode,(CASE when t10.U_LocManT='Y' then t10.U_CardCode else t10.U_AcctCode end) U_CardCode" & vbCrLf &
@@ -274,8 +265,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             ' and B2051 passes clear BubbleEvent and exit instead. Both routes
                             ' still run Finally.
                             If (Ret <> 0) Then
-                                Dim myArgumentExc As New ArgumentException("Je添加错误（制造费用结转）！")
-                                Throw myArgumentExc
+                                Throw New ArgumentException("Je添加错误（制造费用结转）！")
                             End If
                             Dim li_TransID As Integer
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
@@ -375,8 +365,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
-                                Dim myArgumentExc As New ArgumentException("Je添加错误（不可结转）！")
-                                Throw myArgumentExc
+                                Throw New ArgumentException("Je添加错误（不可结转）！")
                             End If
                             Dim li_TransID As Integer
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
@@ -462,8 +451,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             li_LineNum = li_LineNum + 1
                         Next
                         If DAGLine.GetRecordsCount = 0 Then
-                            Dim myArgumentExc As New ArgumentException("Je添加错误（零库存金额调整）！")
-                            Throw myArgumentExc
+                            Throw New ArgumentException("Je添加错误（零库存金额调整）！")
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
@@ -556,8 +544,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                             li_LineNum = li_LineNum + 1
                         Next
                         If DAGLine.GetRecordsCount = 0 Then
-                            Dim myArgumentExc As New ArgumentException("Je添加错误（仓库科目库存调整）！")
-                            Throw myArgumentExc
+                            Throw New ArgumentException("Je添加错误（仓库科目库存调整）！")
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
@@ -705,8 +692,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                         Else
                             Ret = loJv.Add(True)
                             If (Ret <> 0) Then
-                                Dim myArgumentExc1 As New ArgumentException("Je生成错误！单据号：" & Convert.ToString(li_DocEntry))
-                                Throw myArgumentExc1
+                                Throw New ArgumentException("Je生成错误！单据号：" & Convert.ToString(li_DocEntry))
                             End If
                             Dim li_TransID As Integer
                             Integer.TryParse(DAG.GetValue("TransID", 0), li_TransID)
@@ -769,8 +755,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                     DeleteJV(BubbleEvent, liDocEntry, li_BatchNum)
 
                     If BubbleEvent = False Then
-                        Dim myArgumentExc As New ArgumentException("删除凭单错误！")
-                        Throw myArgumentExc
+                        Throw New ArgumentException("删除凭单错误！")
                     End If
 
                 End If
@@ -792,8 +777,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
                 If li_Ret <> 0 Then
                     BubbleEvent = False
                     Me.MyBusinessObject.SetError("W191001", ls_ErrMsg, Nothing, Nothing)
-                    Dim myArgumentExc As New ArgumentException(ls_ErrMsg)
-                    Throw myArgumentExc
+                    Throw New ArgumentException(ls_ErrMsg)
                 End If
             End If
             Me.MyBusinessObject.Message("T1270010", "创建日记账分录成功！")
@@ -819,7 +803,7 @@ Public NotInheritable Class JournalEntryBatch '凭单基础设置
             ' U_LineId, U_TransId, U_TableName, U_TransType and U_BsEntry. Each row ends with
             ' vbCrLf. SQL Server treats the row terminator '\n' as carriage return plus line feed
             ' on bulk import, which matches those rows. No field may contain a comma.
-            ls_BulkSql = ls_TempTabel & vbCrLf &
+            ls_BulkSql = ls_TempTable & vbCrLf &
                     "bulk insert #TempJe " & vbCrLf &
                     "from '" + Replace(ls_FileName, "'", "''") + "' with (fieldterminator=',', rowterminator='\n')"
             Dim ls_Status, ls_Sql2 As String
