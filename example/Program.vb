@@ -34,7 +34,7 @@ Module Program
         Console.WriteLine("result: " & result)
         record.Errors.ForEach(Sub(text) Console.WriteLine("error: " & text))
         record.Messages.ForEach(Sub(text) Console.WriteLine("message: " & text))
-        Console.WriteLine("fields: " & String.Join(", ", record.GetDAG(1).Fields(0).Select(Function(field) field.Key & "=" & Convert.ToString(field.Value))))
+        Console.WriteLine("fields: " & String.Join(", ", record.GetDAG(et_ArrayOffset.eao_ArrayBase1).Fields(0).Select(Function(field) field.Key & "=" & Convert.ToString(field.Value))))
         For Each table In company.Query("SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name").Rows
             Dim rows = company.Query("SELECT * FROM [" & table(0) & "]")
             If rows.Rows.Count = 0 Then Continue For
